@@ -46,8 +46,8 @@ Module FunctionBAS
             smtpN.UseDefaultCredentials = False
             smtpN.Credentials = New System.Net.NetworkCredential("reports@storegroup.example", "YOUR_SMTP_PASSWORD")
 
-            smtpN.Host = "smtp.storegroup.example"
-            smtpN.Port = 587
+            smtpN.Host = My.Settings.SmtpHost
+            smtpN.Port = My.Settings.SmtpPort
             smtpN.EnableSsl = False
 
             Dim messagex As New System.Net.Mail.MailMessage()
