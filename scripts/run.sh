@@ -5,7 +5,7 @@
 set -euo pipefail
 cd "$(dirname "$0")/.."
 ROOT=$PWD
-STATE=${AUTOMATOR_STATE:-/tmp/automator}
+STATE=/tmp/automator
 export AUTOMATOR_MAILDIR=$STATE/mail AUTOMATOR_EXE=$ROOT/src/bin/Debug/net48/Automator.exe
 PIDS=()
 trap 'kill "${PIDS[@]}" 2>/dev/null || true' EXIT
@@ -43,11 +43,13 @@ wait_port() {
 services() {
   mkdir -p "$STATE"
   pkill -f "stubs/Service/bin/Debug/net10.0/Service.dll" 2>/dev/null || true
-  pkill -f "aiosmtpd -n -l 127.0.0.1:8025" 2>/dev/null || true
+  pkill -f "127.0.0.1:8025 -c aiosmtpd" 2>/dev/null || true
   dotnet stubs/Service/bin/Debug/net10.0/Service.dll --port 8731 --files "$STATE/reports" > "$STATE/service.log" 2>&1 &
   PIDS+=($!)
   rm -rf "$AUTOMATOR_MAILDIR"
-  /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:8025 -c aiosmtpd.handlers.Mailbox "$AUTOMATOR_MAILDIR" > "$STATE/smtp.log" 2>&1 &
+  # aiosmtpd, its line limit raised: Mono's SmtpClient sends an HTML body as 7bit, unfolded.
+  /usr/bin/python3 -c 'import aiosmtpd.smtp, aiosmtpd.main; aiosmtpd.smtp.SMTP.line_length_limit = 1 << 20; aiosmtpd.main.main()' \
+    -n -l 127.0.0.1:8025 -c aiosmtpd.handlers.Mailbox "$AUTOMATOR_MAILDIR" > "$STATE/smtp.log" 2>&1 &
   PIDS+=($!)
   if [ -z "${DISPLAY:-}" ]; then
     Xvfb :87 -screen 0 1024x768x24 > "$STATE/xvfb.log" 2>&1 &
@@ -65,9 +67,10 @@ services
 case "${1:-}" in
   test)
     RUNNER=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
-    mono "$RUNNER" tests/bin/Debug/net48/Automator.Tests.dll -noappdomain | tee "$STATE/tests.log"
+    set +e
+    mono "$RUNNER" tests/bin/Debug/net48/Automator.Tests.dll | tee "$STATE/tests.log"
     status=${PIPESTATUS[0]}
-    sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/echo "$((\1-\2-\3-\4)) passed, $((\2+\3)) failed"/p' "$STATE/tests.log" | sh
+    awk -F'[:,] *' '/Total:/ { print $2 - $4 - $6 - $8 " passed, " $4 + $6 " failed" }' "$STATE/tests.log"
     exit "$status" ;;
   start)
     mkdir -p "$STATE/work/C:/Lorlevo" "$STATE/OneDrive"
