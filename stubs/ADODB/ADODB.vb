@@ -3,7 +3,6 @@
 
 Public Enum StreamWriteEnum
     adWriteChar = 0
-    adWriteLine = 1
 End Enum
 
 ''' <summary>Declared by FunctionBAS and never opened.</summary>
@@ -23,10 +22,9 @@ Public Class Stream
     Public Sub WriteText(ByVal Data As String, Optional ByVal Options As StreamWriteEnum = StreamWriteEnum.adWriteChar)
         Text.Insert(Position, Data)
         Position += Data.Length
-        If Options = StreamWriteEnum.adWriteLine Then WriteText(vbCrLf)
     End Sub
 
-    Public Function ReadText() As String
+    Friend Function ReadText() As String
         Dim Rest As String = Text.ToString(Position, Text.Length - Position)
         Position = Text.Length
         Return Rest
@@ -40,7 +38,7 @@ End Class
 Public Class Field
     Private ReadOnly Owner As Recordset
     Private ReadOnly Index As Integer
-    Public ReadOnly Property Name As String
+    Friend ReadOnly Name As String
 
     Friend Sub New(ByVal Owner As Recordset, ByVal Index As Integer, ByVal Name As String)
         Me.Owner = Owner
@@ -72,12 +70,6 @@ Public Class Fields
                 Throw New IndexOutOfRangeException("Item cannot be found in the collection corresponding to the requested name or ordinal: " & Index)
             End If
             Return List(CInt(Index))
-        End Get
-    End Property
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return List.Count
         End Get
     End Property
 End Class
