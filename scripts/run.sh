@@ -55,6 +55,7 @@ services() {
     Xvfb :87 -screen 0 1024x768x24 > "$STATE/xvfb.log" 2>&1 &
     PIDS+=($!)
     export DISPLAY=:87
+    for _ in $(seq 50); do [ -S /tmp/.X11-unix/X87 ] && break; sleep 0.2; done
   fi
   wait_port 8731 && wait_port 8025
 }
