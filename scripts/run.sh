@@ -14,7 +14,7 @@ install() {
   local need=() p
   for p in mono-devel libmono-system-windows-forms4.0-cil libmono-system-web-services4.0-cil \
            xvfb x11-utils mariadb-server python3-aiosmtpd faketime; do
-    dpkg -s "$p" >/dev/null 2>&1 || need+=("$p")
+    dpkg-query -W -f='${Status}' "$p" 2>/dev/null | grep -q 'ok installed' || need+=("$p")
   done
   if [ ${#need[@]} -gt 0 ]; then
     apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q "${need[@]}"
