@@ -24,7 +24,7 @@ Module Harness
     End Sub
 
     ''' <summary>Runs SQL with its values as the parameters @p0, @p1, ...; answers the first value
-    ''' of the first row, or for an INSERT the new row's ID.</summary>
+    ''' of the first row.</summary>
     Public Function Sql(ByVal Text As String, ByVal ParamArray Values As Object()) As Object
         Using Connection As New MySqlConnection(ConnectionString)
             Connection.Open()
@@ -32,8 +32,7 @@ Module Harness
                 For i As Integer = 0 To Values.Length - 1
                     Command.Parameters.AddWithValue("@p" & i, Values(i))
                 Next
-                Dim Result As Object = Command.ExecuteScalar()
-                Return If(Result Is Nothing, Command.LastInsertedId, Result)
+                Return Command.ExecuteScalar()
             End Using
         End Using
     End Function
