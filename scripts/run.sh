@@ -55,7 +55,8 @@ services() {
     Xvfb :87 -screen 0 1024x768x24 > "$STATE/xvfb.log" 2>&1 &
     PIDS+=($!)
     export DISPLAY=:87
-    for _ in $(seq 50); do [ -S /tmp/.X11-unix/X87 ] && break; sleep 0.2; done
+    for _ in $(seq 300); do xwininfo -root >/dev/null 2>&1 && break; sleep 0.2; done
+    xwininfo -root >/dev/null 2>&1 || { echo "display :87 never answered; see $STATE/xvfb.log" >&2; return 1; }
   fi
   wait_port 8731 && wait_port 8025
 }
