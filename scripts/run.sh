@@ -40,6 +40,11 @@ wait_port() {
   echo "nothing listens on port $1" >&2; return 1
 }
 
+wait_display() {
+  for _ in $(seq 300); do xwininfo -root >/dev/null 2>&1 && return 0; sleep 0.2; done
+  echo "display $DISPLAY never answered; see $STATE/xvfb.log" >&2; return 1
+}
+
 services() {
   mkdir -p "$STATE"
   pkill -f "stubs/Service/bin/Debug/net10.0/Service.dll" 2>/dev/null || true
@@ -55,8 +60,7 @@ services() {
     Xvfb :87 -screen 0 1024x768x24 > "$STATE/xvfb.log" 2>&1 &
     PIDS+=($!)
     export DISPLAY=:87
-    for _ in $(seq 300); do xwininfo -root >/dev/null 2>&1 && break; sleep 0.2; done
-    xwininfo -root >/dev/null 2>&1 || { echo "display :87 never answered; see $STATE/xvfb.log" >&2; return 1; }
+    wait_display
   fi
   wait_port 8731 && wait_port 8025
 }
