@@ -57,7 +57,8 @@ services() {
     -n -l 127.0.0.1:8025 -c aiosmtpd.handlers.Mailbox "$AUTOMATOR_MAILDIR" > "$STATE/smtp.log" 2>&1 &
   PIDS+=($!)
   if [ -z "${DISPLAY:-}" ]; then
-    Xvfb :87 -screen 0 1024x768x24 > "$STATE/xvfb.log" 2>&1 &
+    # -noreset: a client that connects just as the last one leaves is refused while Xvfb resets.
+    Xvfb :87 -noreset -screen 0 1024x768x24 > "$STATE/xvfb.log" 2>&1 &
     PIDS+=($!)
     export DISPLAY=:87
     wait_display
