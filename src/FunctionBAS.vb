@@ -77,10 +77,10 @@ Module FunctionBAS
 
                 If Not rsMail.EOF Then
                     Do While Not rsMail.EOF
-                        Dim MyOwnerMail As String = rsMail.Fields("OwnerMail").Value
-                        Dim StoreMail As String = rsMail.Fields("StoreMail").Value
-                        Dim GMMail As String = rsMail.Fields("GMMail").Value
-                        Dim Mail As String = rsMail.Fields("Mail").Value
+                        Dim MyOwnerMail As String = Convert.ToString(rsMail.Fields("OwnerMail").Value)
+                        Dim StoreMail As String = Convert.ToString(rsMail.Fields("StoreMail").Value)
+                        Dim GMMail As String = Convert.ToString(rsMail.Fields("GMMail").Value)
+                        Dim Mail As String = Convert.ToString(rsMail.Fields("Mail").Value)
 
                         MyOwnerMail = Trim(MyOwnerMail.Replace(vbCrLf, ""))
                         StoreMail = Trim(StoreMail.Replace(vbCrLf, ""))
@@ -157,6 +157,9 @@ Module FunctionBAS
 
             End Try
 
+            messagex.Dispose()
+            smtpN.Dispose()
+
         Catch ex As Exception
 
             Feedback(ex, "We could not send a mail to your mail address: " & ex.Message & vbCrLf & If(ex.InnerException Is Nothing, "", ex.InnerException.Message.ToString))
@@ -188,6 +191,7 @@ Module FunctionBAS
             rsValue = Nothing
 
         Catch ex As Exception
+            Feedback(ex, ex.Message)
 
         End Try
 
@@ -214,6 +218,7 @@ Module FunctionBAS
             rsValue = Nothing
 
         Catch ex As Exception
+            Feedback(ex, ex.Message)
 
         End Try
 
@@ -282,7 +287,7 @@ Module FunctionBAS
         ' Create the encryptor.
         Dim DESEncrypter As ICryptoTransform = DES.CreateEncryptor
         ' Get a byte array of the string.
-        Dim Buffer As Byte() = ASCIIEncoding.ASCII.GetBytes(sIn)
+        Dim Buffer As Byte() = Encoding.UTF8.GetBytes(sIn)
         ' Transform and return the string.
         Return Convert.ToBase64String(DESEncrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
 
@@ -301,7 +306,7 @@ Module FunctionBAS
         Dim DESDecrypter As ICryptoTransform = DES.CreateDecryptor
         Dim Buffer As Byte() = Convert.FromBase64String(sOut)
         ' Transform and return the string.
-        Return ASCIIEncoding.ASCII.GetString(DESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
+        Return Encoding.UTF8.GetString(DESDecrypter.TransformFinalBlock(Buffer, 0, Buffer.Length))
 
     End Function
 
@@ -313,12 +318,12 @@ Module FunctionBAS
 
         Try
 
-            Dim EncryptedSQL As String = EncryptTripleDES(SQL, "YOUR_SERVICE_KEY")
+            Dim EncryptedSQL As String = EncryptTripleDES(SQL, My.Settings.ServiceKey)
             Dim EncryptedXML As String = SiloFunction.FetchRecords(EncryptedSQL)
 
             If EncryptedXML = "" Then Return rsReturn
 
-            XML = DecryptTripleDES(EncryptedXML, "YOUR_SERVICE_KEY")
+            XML = DecryptTripleDES(EncryptedXML, My.Settings.ServiceKey)
 
             rsReturn = RecordsetFromXMLString(XML, OrigSQL)
 
@@ -362,10 +367,10 @@ Module FunctionBAS
         Try
 
             SQL = SQL.Replace("NaN", "0")
-            Dim strEncryptedSQL As String = EncryptTripleDES(SQL, "YOUR_SERVICE_KEY")
+            Dim strEncryptedSQL As String = EncryptTripleDES(SQL, My.Settings.ServiceKey)
             Dim strEncrypted As String = SiloFunction.ExecuteCommand(strEncryptedSQL)
 
-            Dim Executed As String = DecryptTripleDES(strEncrypted, "YOUR_SERVICE_KEY")
+            Dim Executed As String = DecryptTripleDES(strEncrypted, My.Settings.ServiceKey)
 
             strSQL = Executed
 

@@ -52,6 +52,14 @@ Namespace My
         End Property
 
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("YOUR_SERVICE_KEY")>
+        Public ReadOnly Property ServiceKey() As String
+            Get
+                Return CType(Me("ServiceKey"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),
          Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8731/SiloFunctions.asmx")>
         Public ReadOnly Property Automator_MaestroService_SiloFunctions() As String
