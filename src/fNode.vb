@@ -68,6 +68,7 @@ Public Class fNode
                     End If
                     rsListDone.Close()
                 Catch ex As Exception
+                    Feedback(ex, ex.Message, "")
                 End Try
                 'Manage unpublished tasks
                 Try
@@ -137,7 +138,7 @@ Public Class fNode
                             ' eligible for ManageCorrections.
                             ExecuteCommand("Update Tasks SET Processed = 1 WHERE IDType IN (SELECT IDType FROM TaskTypes WHERE WeeklyReport = 1) AND Processed = 0")
 
-                            Dim rsData As Recordset = RecordsetCreator("Select * FROM Tasks JOIN TaskTypes ON Tasks.IDType = TaskTypes.IDType WHERE Cancelled = 0 AND WeeklyReport = 1 AND DATEPART(wk, Completed) = DATEPART(wk, GETDATE()) - 1")
+                            Dim rsData As Recordset = RecordsetCreator("Select * FROM Tasks JOIN TaskTypes ON Tasks.IDType = TaskTypes.IDType WHERE Cancelled = 0 AND WeeklyReport = 1 AND DATEDIFF(wk, Completed, GETDATE()) = 1")
                             If rsData.EOF Then
                                 'Nothing to do
                             Else
@@ -155,7 +156,7 @@ Public Class fNode
                             ' One weekly report per store, person and type. A store with two
                             ' people on the same type is generated twice, and the second
                             ' GenerateWeeklies call replaces the first one's rows.
-                            rsData = RecordsetCreator("Select DISTINCT IDStore, IDPerson, Tasks.IDType FROM Tasks JOIN TaskTypes ON Tasks.IDType = TaskTypes.IDType WHERE Cancelled = 0 AND WeeklyReport = 1 AND DATEPART(wk, Completed) = DATEPART(wk, GETDATE()) - 1")
+                            rsData = RecordsetCreator("Select DISTINCT IDStore, IDPerson, Tasks.IDType FROM Tasks JOIN TaskTypes ON Tasks.IDType = TaskTypes.IDType WHERE Cancelled = 0 AND WeeklyReport = 1 AND DATEDIFF(wk, Completed, GETDATE()) = 1")
                             If rsData.EOF Then
                                 'Nothing to do
                             Else
@@ -248,7 +249,7 @@ Public Class fNode
                                 Try
                                     ' Matches on the completion date first and falls back to the
                                     ' tasked date below. Only the first answer row found is used.
-                                    Dim rsAnswer As Recordset = RecordsetCreator("SELECT IDAnswer, Response, Value FROM Answers WHERE IDQuestion = " & IDQuestion & " AND IDTask IN (SELECT IDTask FROM Tasks WHERE (FORMAT(Completed, 'yyyy-MM-dd') = '" & Format(WeekDate, "yyyy-MM-dd") & "'))")
+                                    Dim rsAnswer As Recordset = RecordsetCreator("SELECT IDAnswer, Response, Value FROM Answers WHERE IDQuestion = " & IDQuestion & " AND IDTask IN (SELECT IDTask FROM Tasks WHERE (FORMAT(Completed, 'yyyy-MM-dd') = '" & Format(WeekDate, "yyyy-MM-dd") & "') AND IDStore = " & IDStore & ")")
                                     If rsAnswer.EOF Then
                                         'Nothing to do
                                     Else
@@ -264,7 +265,7 @@ Public Class fNode
                                 ' A day with no answer is written as pass 0, answer 0 and value 0.
                                 If bData = False Then
                                     Try
-                                        Dim rsAnswer As Recordset = RecordsetCreator("SELECT IDAnswer, Response, Value FROM Answers WHERE IDQuestion = " & IDQuestion & " AND IDTask IN (SELECT IDTask FROM Tasks WHERE (FORMAT(Tasked, 'yyyy-MM-dd') = '" & Format(WeekDate, "yyyy-MM-dd") & "'))")
+                                        Dim rsAnswer As Recordset = RecordsetCreator("SELECT IDAnswer, Response, Value FROM Answers WHERE IDQuestion = " & IDQuestion & " AND IDTask IN (SELECT IDTask FROM Tasks WHERE (FORMAT(Tasked, 'yyyy-MM-dd') = '" & Format(WeekDate, "yyyy-MM-dd") & "') AND IDStore = " & IDStore & ")")
                                         If rsAnswer.EOF Then
                                             'Nothing to do
                                         Else
@@ -281,7 +282,7 @@ Public Class fNode
                                 ' Column names come from WeekdayName, so Weeklies needs columns
                                 ' such as Monday, MondayAnswer and MondayValue for each day. The
                                 ' names follow the current culture.
-                                ExecuteCommand("UPDATE Weeklies SET " & WeekdayName(Weekday(WeekDate, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) & " = " & iPass & ", " & WeekdayName(Weekday(WeekDate, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) & "Answer = " & IDAnswer & ", " & WeekdayName(Weekday(WeekDate, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) & "Value = " & iValue & " WHERE IDQuestion = " & IDQuestion & " AND FORMAT(WeekStart, 'yyyy-MM-dd') = '" & Format(WeekStart, "yyyy-MM-dd") & "'")
+                                ExecuteCommand("UPDATE Weeklies SET " & WeekdayName(Weekday(WeekDate, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) & " = " & iPass & ", " & WeekdayName(Weekday(WeekDate, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) & "Answer = " & IDAnswer & ", " & WeekdayName(Weekday(WeekDate, FirstDayOfWeek.Sunday), False, FirstDayOfWeek.Sunday) & "Value = " & iValue & " WHERE IDQuestion = " & IDQuestion & " AND IDStore = " & IDStore & " AND TaskType = '" & CleanString(TypeName, False, False, False) & "' AND FORMAT(WeekStart, 'yyyy-MM-dd') = '" & Format(WeekStart, "yyyy-MM-dd") & "'")
                                 WeekDate = DateAdd(DateInterval.Day, 1, WeekDate)
                             Loop
                         Catch ex As Exception
@@ -544,6 +545,8 @@ Public Class fNode
             End If
             ' The service builds the PDF and returns an address, which is then downloaded.
             cDriveURL = oServer.PortalReport(StrReportPath, strFileName, StrNames, StrValues)
+            oServer.Dispose()
+            oServer = Nothing
 
             ' A fresh GUID file name keeps the download and the copy below from colliding with
             ' earlier files, since File.Copy here does not overwrite.
@@ -759,7 +762,7 @@ The Lorlevo System"
             Try
                 ' The start time is the first buffered registration. If that lookup throws, the
                 ' task's Tasked time is used instead.
-                Started = RetrieveData("Select TOP 1 Registered FROM AnswerBuffer WHERE IDTask = " & IDTask, "Registered", False, False)
+                Started = RetrieveData("Select TOP 1 Registered FROM AnswerBuffer WHERE IDTask = " & IDTask & " ORDER BY Registered", "Registered", False, False)
             Catch ex As Exception
                 Started = RetrieveData("Select TOP 1 Tasked FROM Tasks WHERE IDTask = " & IDTask, "Tasked", False, False)
             End Try

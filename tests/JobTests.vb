@@ -53,10 +53,10 @@ Public Class JobTests
     Public Sub TaskPassScoresFilesAndMailsTheVisit()
         Reset()
         Sql("INSERT INTO Tasks (IDType, IDStore, IDPerson, Tasked, Ready) VALUES (1, 1, 1, '2026-12-10 08:00:00', 1)")
-        Sql("INSERT INTO AnswerBuffer (IDTask, IDQuestion, IsChecked, Comment, Registered) VALUES (1, 1, 'yes', 'ok', '2026-12-10 09:15:00'), (1, 2, 'No', 'blocked', '2026-12-10 09:20:00'), (1, 3, 'yes', '', '2026-12-10 09:25:00')")
+        Sql("INSERT INTO AnswerBuffer (IDTask, IDQuestion, IsChecked, Comment, Registered) VALUES (1, 1, 'yes', 'très bien', '2026-12-10 09:15:00'), (1, 2, 'No', 'blocked', '2026-12-10 09:20:00'), (1, 3, 'yes', '', '2026-12-10 09:25:00')")
         Dim Work As String = Run(Function() Processed(1))
         Assert.True(Processed(1))
-        Assert.Equal("1 ok,0 blocked,1 ,1 ", Sql("SELECT GROUP_CONCAT(CONCAT(Response, ' ', Comment) ORDER BY IDQuestion) FROM Answers WHERE IDTask = 1"))
+        Assert.Equal("1 très bien,0 blocked,1 ,1 ", Sql("SELECT GROUP_CONCAT(CONCAT(Response, ' ', Comment) ORDER BY IDQuestion) FROM Answers WHERE IDTask = 1"))
         ' 4 answers, 1 issue; weights 10 + 30 + 40 of 100 passed, less 10 for the failed critical one.
         Assert.Equal("Admin phase 1 4 75 100 80 75 70 10 2026-12-10 09:15:00",
                      Sql("SELECT CONCAT_WS(' ', Status, Issues, Answers, Rating, Potential, Score, Average, TotalScore, Critical, Started) FROM Tasks"))
@@ -84,21 +84,31 @@ Public Class JobTests
     <Fact>
     Public Sub WeeklyPassOnMondayBuildsWeekliesAndMailsTheWeek()
         Reset()
-        ' Last week's Tuesday and Thursday, and a pending task of this week.
-        Sql("INSERT INTO Tasks (IDType, IDStore, IDPerson, Tasked, Completed) VALUES (3, 1, 1, @p0, @p0), (3, 1, 1, @p1, @p1), (3, 1, 1, @p2, NULL)", ThisWeek(-6), ThisWeek(-4), ThisWeek(0))
+        Sql("INSERT INTO Stores (Store, IDPerson) VALUES ('East', 2)")
+        ' A year before last week's Tuesday, in the same week of its year (SQL Server's DATEPART(wk)).
+        Dim Week As Func(Of Date, Integer) = Function(d) Globalization.CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(d, Globalization.CalendarWeekRule.FirstDay, DayOfWeek.Sunday)
+        Dim LastYear As Date = ThisWeek(-6).AddDays(-364)
+        LastYear = LastYear.AddDays(7 * (Week(ThisWeek(-6)) - Week(LastYear)))
+        ' Last week's Tuesday and Thursday, a pending task of this week, East's Tuesday, and the task of a year before.
+        Sql("INSERT INTO Tasks (IDType, IDStore, IDPerson, Tasked, Completed) VALUES (3, 1, 1, @p0, @p0), (3, 1, 1, @p1, @p1), (3, 1, 1, @p2, NULL), (3, 2, 1, @p0, @p0), (3, 1, 1, @p3, @p3)", ThisWeek(-6), ThisWeek(-4), ThisWeek(0), LastYear)
         Sql("INSERT INTO Answers (IDTask, IDQuestion, Value) VALUES (1, 1, 4.5)")
-        Sql("INSERT INTO AnswerBuffer (IDTask, IDQuestion, IsChecked) VALUES (1, 1, 'yes'), (1, 2, 'no'), (2, 1, 'no'), (2, 2, 'YES')")
-        Dim Work As String = Run(Function() Mails().Length > 0, ThisWeek(0).ToString("yyyy-MM-dd") & " 09:00:00")
-        Assert.Equal(3L, Sql("SELECT COUNT(*) FROM Tasks WHERE Processed = 1"))
-        Assert.Equal("10 4.5,01 0,00 0,11 0", Sql("SELECT GROUP_CONCAT(CONCAT(Tuesday, Thursday, ' ', TuesdayValue) ORDER BY IDQuestion) FROM Weeklies WHERE IDStore = 1 AND Store = 'Central' AND TaskType = 'Daily check' AND WeekStart = @p0", ThisWeek(-7)))
+        Sql("INSERT INTO AnswerBuffer (IDTask, IDQuestion, IsChecked) VALUES (1, 1, 'yes'), (1, 2, 'no'), (2, 1, 'no'), (2, 2, 'YES'), (4, 1, 'no'), (4, 2, 'yes'), (4, 3, 'yes'), (4, 4, 'no')")
+        Dim Work As String = Run(Function() Mails().Length > 1, ThisWeek(0).ToString("yyyy-MM-dd") & " 09:00:00")
+        Assert.Equal(5L, Sql("SELECT COUNT(*) FROM Tasks WHERE Processed = 1"))
+        Assert.Equal(0L, Sql("SELECT COUNT(*) FROM Answers WHERE IDTask = 5"))
+        Dim Days As String = "SELECT GROUP_CONCAT(CONCAT(Tuesday, Thursday, ' ', TuesdayValue) ORDER BY IDQuestion) FROM Weeklies WHERE IDStore = @p0 AND Store = @p1 AND TaskType = 'Daily check' AND WeekStart = @p2"
+        Assert.Equal("10 4.5,01 0,00 0,11 0", Sql(Days, 1, "Central", ThisWeek(-7)))
+        Assert.Equal("00 0,10 0,10 0,00 0", Sql(Days, 2, "East", ThisWeek(-7)))
         Assert.Equal(4L, Sql("SELECT COUNT(*) FROM Weeklies W JOIN Answers A ON A.IDTask = 1 AND A.IDQuestion = W.IDQuestion JOIN Answers B ON B.IDTask = 2 AND B.IDQuestion = W.IDQuestion " &
             "WHERE W.TuesdayAnswer = A.IDAnswer AND W.ThursdayAnswer = B.IDAnswer AND W.ThursdayValue = 0 AND Sunday + SundayAnswer + SundayValue + Monday + MondayAnswer + MondayValue + " &
             "Wednesday + WednesdayAnswer + WednesdayValue + Friday + FridayAnswer + FridayValue + Saturday + SaturdayAnswer + SaturdayValue = 0"))
-        Dim Mail As String = Mails().Single()
-        Assert.Equal("Result from Daily check: Central", Header(Mail, "Subject"))
-        Dim Pdf As String = File.ReadAllText(Directory.GetFiles(Path.Combine(Work, "C:", "Lorlevo")).Single())
-        Assert.Contains("Weekly.rpt", Pdf)
-        Assert.Contains("(DateFrom: " & ThisWeek(-7).ToString("yyyy-MM-dd") & " 00:00:00)", Pdf)
+        Assert.Equal({"Result from Daily check: Central", "Result from Daily check: East"}, Mails().Select(Function(m) Header(m, "Subject")).OrderBy(Function(t) t))
+        Dim Pdfs As String() = Directory.GetFiles(Path.Combine(Work, "C:", "Lorlevo"))
+        Assert.Equal(2, Pdfs.Length)
+        For Each Pdf As String In Pdfs.Select(AddressOf File.ReadAllText)
+            Assert.Contains("Weekly.rpt", Pdf)
+            Assert.Contains("(DateFrom: " & ThisWeek(-7).ToString("yyyy-MM-dd") & " 00:00:00)", Pdf)
+        Next
     End Sub
 
     <Fact>

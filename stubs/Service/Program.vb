@@ -71,7 +71,7 @@ Module Program
         Response.OutputStream.Write(Body, 0, Body.Length)
     End Sub
 
-    ' TripleDES as FunctionBAS does it: the key is the MD5 of the setting, ECB, ASCII text. The
+    ' TripleDES as FunctionBAS does it: the key is the MD5 of the setting, ECB, UTF-8 text. The
     ' 16-byte key K1K2 is given as K1K2K1, the same cipher, as OpenSSL takes no 16-byte key.
     Private Function Cipher() As TripleDES
         Dim Hash As Byte() = MD5.HashData(Encoding.ASCII.GetBytes(Settings("key")))
@@ -81,11 +81,11 @@ Module Program
     End Function
 
     Private Function Encrypt(Text As String) As String
-        Return Convert.ToBase64String(Cipher().EncryptEcb(Encoding.ASCII.GetBytes(Text), PaddingMode.PKCS7))
+        Return Convert.ToBase64String(Cipher().EncryptEcb(Encoding.UTF8.GetBytes(Text), PaddingMode.PKCS7))
     End Function
 
     Private Function Decrypt(Text As String) As String
-        Return Encoding.ASCII.GetString(Cipher().DecryptEcb(Convert.FromBase64String(Text), PaddingMode.PKCS7))
+        Return Encoding.UTF8.GetString(Cipher().DecryptEcb(Convert.FromBase64String(Text), PaddingMode.PKCS7))
     End Function
 
     ''' <summary>Answers the rows in ADO's XML format, encrypted; a query that fails answers "".</summary>
@@ -126,7 +126,8 @@ Module Program
         Dim Opt As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
         SQL = Regex.Replace(SQL, "\bdbo\.", "", Opt)
         SQL = Regex.Replace(SQL, "\bGETDATE\(\)", "NOW()", Opt)
-        SQL = Regex.Replace(SQL, "\bDATEPART\(\s*wk\s*,\s*" & Arg & "\s*\)", "(WEEK($1, 0) + (DAYOFWEEK(MAKEDATE(YEAR($1), 1)) > 1))", Opt)
+        ' Sunday boundaries crossed from the first date to the second, as SQL Server counts weeks.
+        SQL = Regex.Replace(SQL, "\bDATEDIFF\(\s*wk\s*,\s*" & Arg & "\s*,\s*" & Arg & "\s*\)", "((DATEDIFF($2, $1) + DAYOFWEEK($1) - DAYOFWEEK($2)) DIV 7)", Opt)
         SQL = Regex.Replace(SQL, "\bDATEPART\(\s*MONTH\s*,\s*" & Arg & "\s*\)", "MONTH($1)", Opt)
         SQL = Regex.Replace(SQL, "\bFORMAT\(\s*" & Arg & "\s*,\s*'yyyy-MM-dd'\s*\)", "DATE_FORMAT($1, '%Y-%m-%d')", Opt)
         SQL = Regex.Replace(SQL, "(?:" & Operand & ")(?:\s*\+\s*(?:" & Operand & "))+|'(?:[^']|'')*'",
@@ -184,12 +185,12 @@ Module Program
         Return Convert.ToString(Value, Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    ''' <summary>Markup, control and non-ASCII characters as character references, so the
-    ''' text survives the ASCII of the encryption and the XML parser.</summary>
+    ''' <summary>Markup and control characters as character references, so the text
+    ''' survives the XML parser.</summary>
     Private Function Escape(Text As String) As String
         Dim Out As New StringBuilder
         For Each R As Rune In Text.EnumerateRunes()
-            If R.Value < 32 OrElse R.Value > 126 OrElse "&<>'""".Contains(ChrW(R.Value)) Then Out.Append("&#" & R.Value & ";") Else Out.Append(R.ToString())
+            If R.Value < 32 OrElse "&<>'""".Contains(ChrW(R.Value)) Then Out.Append("&#" & R.Value & ";") Else Out.Append(R.ToString())
         Next
         Return Out.ToString()
     End Function
