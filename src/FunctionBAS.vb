@@ -50,9 +50,9 @@ Module FunctionBAS
             smtpN.Port = My.Settings.SmtpPort
             smtpN.EnableSsl = False
 
-            Dim messagex As New System.Net.Mail.MailMessage()
+            Dim Message As New System.Net.Mail.MailMessage()
 
-            With messagex
+            With Message
 
                 If Recipient <> "manager@storegroup.example" Then
                     .CC.Add("manager@storegroup.example")
@@ -141,7 +141,7 @@ Module FunctionBAS
 
             Try
 
-                smtpN.Send(messagex)
+                smtpN.Send(Message)
 
                 Feedback(Nothing, "Mail sent to " & Recipient)
 
@@ -157,7 +157,7 @@ Module FunctionBAS
 
             End Try
 
-            messagex.Dispose()
+            Message.Dispose()
             smtpN.Dispose()
 
         Catch ex As Exception
@@ -396,8 +396,8 @@ Module FunctionBAS
         Try
             Criteria = CleanString(Criteria)
 
-            Dim DliveringSQL As String = "Select * From " & TableName & " Where " & FieldName & " = '" & Criteria & "'"
-            rsValue = RecordsetCreator(DliveringSQL)
+            Dim LookupSQL As String = "Select * From " & TableName & " Where " & FieldName & " = '" & Criteria & "'"
+            rsValue = RecordsetCreator(LookupSQL)
 
             If Not rsValue.EOF Then
                 Value = rsValue.Fields(KeyField).Value
@@ -458,8 +458,8 @@ Module FunctionBAS
         Dim Value As String = ""
 
         Try
-            Dim DliveringSQL As String = "Select * From " & TableName & " Where " & KeyField & " = " & Criteria
-            rsValue = RecordsetCreator(DliveringSQL)
+            Dim LookupSQL As String = "Select * From " & TableName & " Where " & KeyField & " = " & Criteria
+            rsValue = RecordsetCreator(LookupSQL)
 
             If Not rsValue.EOF Then
                 Value = rsValue.Fields(FieldName).Value
@@ -488,12 +488,12 @@ Module FunctionBAS
 
             If Criteria = "" Then Return Value
 
-            Dim NewDliveringSQL As String = "Select * From " & TableName & " Where " & FieldName & " = '" & Criteria & "'"
-            rsValue = RecordsetCreator(NewDliveringSQL)
+            Dim LookupSQL As String = "Select * From " & TableName & " Where " & FieldName & " = '" & Criteria & "'"
+            rsValue = RecordsetCreator(LookupSQL)
 
             If rsValue.EOF Then
                 ExecuteCommand("Insert Into " & TableName & " (" & FieldName & ") Values ('" & Criteria & "')")
-                rsValue = RecordsetCreator(NewDliveringSQL)
+                rsValue = RecordsetCreator(LookupSQL)
             End If
 
             Value = rsValue.Fields(KeyField).Value
@@ -516,13 +516,13 @@ Module FunctionBAS
 
         Try
 
-            Dim DliveringSQL As String = "Select * From " & TableName & " Where " & FieldName & " = '" & SqlText(Criteria) & "' AND " & RefField & " = " & RefKey
+            Dim LookupSQL As String = "Select * From " & TableName & " Where " & FieldName & " = '" & SqlText(Criteria) & "' AND " & RefField & " = " & RefKey
 
-            rsValue = RecordsetCreator(DliveringSQL)
+            rsValue = RecordsetCreator(LookupSQL)
 
             If rsValue.EOF Then
                 ExecuteCommand("Insert Into " & TableName & " (" & FieldName & "," & RefField & ") Values ('" & SqlText(Criteria) & "'," & RefKey & ")")
-                rsValue = RecordsetCreator(DliveringSQL)
+                rsValue = RecordsetCreator(LookupSQL)
             End If
 
             Value = rsValue.Fields(KeyField).Value
@@ -545,9 +545,9 @@ Module FunctionBAS
 
         Try
 
-            Dim DliveringSQL As String = "Select * From " & TableName & " Where " & FieldName & " = '" & SqlText(Criteria) & "' AND " & RefField & " = " & RefKey
+            Dim LookupSQL As String = "Select * From " & TableName & " Where " & FieldName & " = '" & SqlText(Criteria) & "' AND " & RefField & " = " & RefKey
 
-            rsValue = RecordsetCreator(DliveringSQL)
+            rsValue = RecordsetCreator(LookupSQL)
 
             If Not rsValue.EOF Then
                 Value = rsValue.Fields(KeyField).Value

@@ -337,16 +337,16 @@ Public Class fNode
                 Else
                     Do While Not rsData.EOF
                         Dim IDStore As Double = rsData.Fields("IDStore").Value
-                        Dim intIDTask As Double = RetrieveData("Select TOP 1 IDTask FROM Tasks WHERE IDStore = " & IDStore & " AND IDType = 13 AND DatePart(MONTH, Completed) = " & i & " ORDER BY Completed DESC", "IDTask", False, False)
+                        Dim IDTask As Double = RetrieveData("Select TOP 1 IDTask FROM Tasks WHERE IDStore = " & IDStore & " AND IDType = 13 AND DatePart(MONTH, Completed) = " & i & " ORDER BY Completed DESC", "IDTask", False, False)
                         ' Zero here means no completed task in that month.
-                        If intIDTask = 0 Then
-                            intIDTask = RetrieveData("Select TOP 1 IDTask FROM Tasks WHERE IDStore = " & IDStore & " AND IDType = 13 AND DatePart(MONTH, Tasked) = " & i & " ORDER BY Tasked DESC", "IDTask", False, False)
-                            If intIDTask > 0 Then
-                                ExecuteCommand("DELETE FROM Tasks WHERE IDStore = " & IDStore & " AND IDType = 13 AND DatePart(MONTH, Tasked) = " & i & " AND IDTask <> " & intIDTask)
+                        If IDTask = 0 Then
+                            IDTask = RetrieveData("Select TOP 1 IDTask FROM Tasks WHERE IDStore = " & IDStore & " AND IDType = 13 AND DatePart(MONTH, Tasked) = " & i & " ORDER BY Tasked DESC", "IDTask", False, False)
+                            If IDTask > 0 Then
+                                ExecuteCommand("DELETE FROM Tasks WHERE IDStore = " & IDStore & " AND IDType = 13 AND DatePart(MONTH, Tasked) = " & i & " AND IDTask <> " & IDTask)
                             End If
                         Else
-                            If intIDTask > 0 Then
-                                ExecuteCommand("DELETE FROM Tasks WHERE IDStore = " & IDStore & " AND IDType = 13 AND DatePart(MONTH, Completed) = " & i & " AND IDTask <> " & intIDTask)
+                            If IDTask > 0 Then
+                                ExecuteCommand("DELETE FROM Tasks WHERE IDStore = " & IDStore & " AND IDType = 13 AND DatePart(MONTH, Completed) = " & i & " AND IDTask <> " & IDTask)
                             End If
                         End If
                         rsData.MoveNext()
@@ -377,7 +377,7 @@ Public Class fNode
                 ' same row, so it also becomes observation 1.
                 Dim cResponse As String = "<label><b>Response ID #: </b></label><label>" & IDTask & "</label><br>"
                 Dim cStore As String = "<label><b>Store visited: </b></label><label>" & HtmlText(rsData.Fields("Store").Value) & "</label><br>"
-                Dim [cDate] As String = "<label><b>Date: </b></label><label>" & Format(CDate(rsData.Fields("Started").Value), "dd/MM/yyyy") & "</label><br>"
+                Dim cVisitDate As String = "<label><b>Date: </b></label><label>" & Format(CDate(rsData.Fields("Started").Value), "dd/MM/yyyy") & "</label><br>"
                 Dim cTimeIn As String = "<label><b>Time in: </b></label><label>" & Format(CDate(rsData.Fields("Started").Value), "HH:mm:ss") & "</label><br>"
                 Dim cTimeOut As String = "<label><b>Time out: </b></label><label>" & Format(CDate(rsData.Fields("Ended").Value), "HH:mm:ss") & "</label><br>"
                 Dim cSurveyor As String = "<label><b>Survey done by: </b></label><label>" & HtmlText(rsData.Fields("Surname").Value) & ", " & HtmlText(rsData.Fields("Name").Value) & "</label><br>"
@@ -387,7 +387,7 @@ Public Class fNode
                 Dim cOdoEnd As String = "<label><b>Odometer end: </b></label><label>" & HtmlText(rsData.Fields("OdoEnd").Value) & "</label><br>"
                 Dim cStoreIntel As String = "<br><br><label><b>Observations encountered</b></label><br><br><br>"
 
-                cMessage &= cStore & cManager & cSurveyor & [cDate] & cTimeIn & cTimeOut & cOdoStart & cOdoEnd & cStoreIntel
+                cMessage &= cStore & cManager & cSurveyor & cVisitDate & cTimeIn & cTimeOut & cOdoStart & cOdoEnd & cStoreIntel
                 Dim iCount As Integer = 1
                 Do While Not rsData.EOF
                     Dim IDObservation As Double = rsData.Fields("IDObservation").Value
@@ -645,9 +645,9 @@ The Lorlevo System"
             Dim PersonName As String = RetrieveData("SELECT Persons.Name FROM Tasks INNER JOIN Persons ON Tasks.IDPerson = Persons.IDPerson WHERE (Tasks.IDTask = " & IDTask & ")", "Name", False, False)
             Dim Drive As String = My.Settings.PrimaryDrive
             ' PrimaryDrive is joined without a separator, so it must end with a backslash.
-            Dim cRegion As String = Drive & Year(Tasked) & "\" & strArea & "\"
-            Dim cArea As String = cRegion & strRegion & "\"
-            Dim cStore As String = cArea & Store & "\"
+            Dim cArea As String = Drive & Year(Tasked) & "\" & strArea & "\"
+            Dim cRegion As String = cArea & strRegion & "\"
+            Dim cStore As String = cRegion & Store & "\"
             ' The letter prefix makes month folders sort in calendar order, for example "C.
             ' March". MonthName follows the current culture, and only English names get a prefix.
             Dim strMonthName As String = MonthName(Month(Tasked), False)
@@ -682,8 +682,8 @@ The Lorlevo System"
             Dim cFile As String = cMonth & Store & "_" & TaskType & "_" & PersonName & "_" & Format(Tasked, "ddMMyyyy") & ".pdf"
             ' CreateDirectory also creates missing parents, so the cMonth call already creates
             ' cStore.
-            If Not Directory.Exists(cRegion) Then IO.Directory.CreateDirectory(cRegion)
             If Not Directory.Exists(cArea) Then IO.Directory.CreateDirectory(cArea)
+            If Not Directory.Exists(cRegion) Then IO.Directory.CreateDirectory(cRegion)
             If Not Directory.Exists(cMonth) Then IO.Directory.CreateDirectory(cMonth)
             If Not Directory.Exists(cStore) Then IO.Directory.CreateDirectory(cStore)
             ' Overwrites, so a second report for the same store, type, person and day replaces the
