@@ -34,13 +34,10 @@ Module FunctionBAS
         Try
 
             If UseBody Then
-                Dim BodyText As String = My.Computer.FileSystem.ReadAllText(AttachedFile)
-                Body = BodyText
+                Body = My.Computer.FileSystem.ReadAllText(AttachedFile)
             End If
 
             Dim RecipientString As String = ""
-
-            Dim ReSend As String = "OK"
 
             Dim smtpN As System.Net.Mail.SmtpClient = New System.Net.Mail.SmtpClient
             smtpN.UseDefaultCredentials = False
@@ -149,9 +146,7 @@ Module FunctionBAS
 
             Catch ex As System.Exception
 
-                ReSend = ex.Message
-
-                Feedback(ex, "We could not send a mail to your mail address: " & ex.Message & vbCrLf & If(ex.InnerException Is Nothing, "", ex.InnerException.Message.ToString))
+                Feedback(ex, "We could not send a mail to your mail address: " & ex.Message & vbCrLf & If(ex.InnerException Is Nothing, "", ex.InnerException.Message))
 
                 sReturn = ex.Message
 
@@ -162,7 +157,7 @@ Module FunctionBAS
 
         Catch ex As Exception
 
-            Feedback(ex, "We could not send a mail to your mail address: " & ex.Message & vbCrLf & If(ex.InnerException Is Nothing, "", ex.InnerException.Message.ToString))
+            Feedback(ex, "We could not send a mail to your mail address: " & ex.Message & vbCrLf & If(ex.InnerException Is Nothing, "", ex.InnerException.Message))
 
             sReturn = ex.Message
 
@@ -314,7 +309,6 @@ Module FunctionBAS
 
         Dim rsReturn As New ADODB.Recordset
         Dim XML As String = ""
-        Dim OrigSQL As String = SQL
 
         Try
 
@@ -325,12 +319,10 @@ Module FunctionBAS
 
             XML = DecryptTripleDES(EncryptedXML, My.Settings.ServiceKey)
 
-            rsReturn = RecordsetFromXMLString(XML, OrigSQL)
+            rsReturn = RecordsetFromXMLString(XML, SQL)
 
         Catch ex As Exception
-            XML = XML
-
-            Feedback(ex, "Error A-000: " & ex.Message, OrigSQL)
+            Feedback(ex, "Error A-000: " & ex.Message, SQL)
 
         End Try
 

@@ -375,14 +375,12 @@ Public Class fNode
             Else
                 ' Task-level fields come from the first view row. The loop below starts from that
                 ' same row, so it also becomes observation 1.
-                Dim cResponse As String = "<label><b>Response ID #: </b></label><label>" & IDTask & "</label><br>"
                 Dim cStore As String = "<label><b>Store visited: </b></label><label>" & HtmlText(rsData.Fields("Store").Value) & "</label><br>"
                 Dim cVisitDate As String = "<label><b>Date: </b></label><label>" & Format(CDate(rsData.Fields("Started").Value), "dd/MM/yyyy") & "</label><br>"
                 Dim cTimeIn As String = "<label><b>Time in: </b></label><label>" & Format(CDate(rsData.Fields("Started").Value), "HH:mm:ss") & "</label><br>"
                 Dim cTimeOut As String = "<label><b>Time out: </b></label><label>" & Format(CDate(rsData.Fields("Ended").Value), "HH:mm:ss") & "</label><br>"
                 Dim cSurveyor As String = "<label><b>Survey done by: </b></label><label>" & HtmlText(rsData.Fields("Surname").Value) & ", " & HtmlText(rsData.Fields("Name").Value) & "</label><br>"
                 Dim cManager As String = "<label><b>Manager on duty: </b></label><label>" & HtmlText(rsData.Fields("Manager").Value) & "</label><br>"
-                Dim cTaskType As String = "<label><b>Time taken: </b></label><label>" & HtmlText(rsData.Fields("Surname").Value) & ", " & HtmlText(rsData.Fields("Name").Value) & "</label><br>"
                 Dim cOdoStart As String = "<label><b>Odometer start: </b></label><label>" & HtmlText(rsData.Fields("OdoStart").Value) & "</label><br>"
                 Dim cOdoEnd As String = "<label><b>Odometer end: </b></label><label>" & HtmlText(rsData.Fields("OdoEnd").Value) & "</label><br>"
                 Dim cStoreIntel As String = "<br><br><label><b>Observations encountered</b></label><br><br><br>"
@@ -450,7 +448,7 @@ Public Class fNode
     Private Function MakeHeader() As String
         Dim strBody As String = ""
         Try
-            Dim strMainBody As String = "<!DOCTYPE html>
+            strBody = "<!DOCTYPE html>
                                     <html>
                                         <head>
                                             <link rel="" stylesheet"" type="" text/css"" href=""styles.css"">
@@ -489,7 +487,6 @@ Public Class fNode
                                                     <h1>Store Site Survey</h1>
                                             </div>
                                             <hr>"
-            strBody = strMainBody
         Catch ex As Exception
 
         End Try
@@ -518,8 +515,6 @@ Public Class fNode
                 StrValues = IDStore
             End If
             If IsWeekly Then
-                Dim DateTo As Date = DateAdd(DateInterval.Day, -1, Now)
-                Dim DateFrom As Date = DateAdd(DateInterval.Day, -6, DateTo)
                 StrNames = "IDStore;DateFrom;DateTo;TaskType"
                 Dim WeekEnd As Date = Now
                 Do While Not Weekday(WeekEnd, FirstDayOfWeek.Sunday) = 1
