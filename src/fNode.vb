@@ -127,10 +127,9 @@ Public Class fNode
                 End Try
                 'Manage weekly events
                 Try
-                    ' With Sunday as day 1, a value of 2 is Monday. The weekly work runs on the
-                    ' first tick of Monday and is latched by bWeekly until another weekday resets
-                    ' it.
-                    If Weekday(Now, FirstDayOfWeek.Sunday) = 2 Then
+                    ' The weekly work runs on the first tick of Monday and is latched by bWeekly
+                    ' until another weekday resets it.
+                    If Weekday(Now, FirstDayOfWeek.Sunday) = vbMonday Then
                         If Not bWeekly Then
                             bWeekly = True
                             ' Marks pending weekly-type tasks as processed. The per-task passes
@@ -167,7 +166,7 @@ Public Class fNode
                                     Dim WeekEnd As Date = Now
                                     ' Walks back to the most recent Sunday. On a Monday that is
                                     ' yesterday, and WeekStart is the Monday six days before it.
-                                    Do While Not Weekday(WeekEnd, FirstDayOfWeek.Sunday) = 1
+                                    Do While Not Weekday(WeekEnd, FirstDayOfWeek.Sunday) = vbSunday
                                         WeekEnd = DateAdd(DateInterval.Day, -1, WeekEnd)
                                     Loop
                                     Dim WeekLast As Date = WeekEnd
@@ -517,7 +516,7 @@ Public Class fNode
             If IsWeekly Then
                 StrNames = "IDStore;DateFrom;DateTo;TaskType"
                 Dim WeekEnd As Date = Now
-                Do While Not Weekday(WeekEnd, FirstDayOfWeek.Sunday) = 1
+                Do While Not Weekday(WeekEnd, FirstDayOfWeek.Sunday) = vbSunday
                     WeekEnd = DateAdd(DateInterval.Day, -1, WeekEnd)
                 Loop
                 Dim WeekLast As Date = WeekEnd
